@@ -261,6 +261,7 @@ Partial Public Class nGE_MV
         rmResources = New nGE_ResMgr(e.Device)
 
         shipMesh = mModel.LoadModel(e.Device, strRace, strType, strShip)
+        intPolyCount = shipMesh.NumberFaces
 
         mModel.Speed = intImpulse
 
@@ -1045,7 +1046,7 @@ Partial Public Class nGE_MV
 
     Private Sub OnRefClicked(ByVal sender As Object, ByVal e As EventArgs)
         strDebug = "Function OnRefClicked"
-
+        nGE_Framework.ToggleReference()
 
     End Sub
 
