@@ -71,14 +71,14 @@ Namespace Microsoft.Samples.DirectX.UtilityToolkit
 
     Public Class ResourceCache
         Private Shared ReadOnly instance As New ResourceCache()
-        Private ReadOnly fonts As New Dictionary(Of String, Font)
+        Private ReadOnly fonts As New Dictionary(Of Tuple(Of Device, String), Font)
         Public Shared Function GetGlobalInstance() As ResourceCache
             Return instance
         End Function
         Public Function CreateFont(ByVal d As Device, ByVal height As Integer, ByVal width As Integer, ByVal weight As FontWeight, ByVal mip As Integer, _
                 ByVal italic As Boolean, ByVal charSet As CharacterSet, ByVal outputPrecision As Precision, ByVal quality As FontQuality, _
                 ByVal pitch As PitchAndFamily, ByVal face As String) As Font
-            Dim key As String = String.Join("|", d.GetHashCode(), height, weight, italic, face)
+            Dim key As Tuple(Of Device, String) = Tuple.Create(d, String.Join("|", height, weight, italic, face))
             If Not fonts.ContainsKey(key) Then fonts(key) = New Font(d, height, width, weight, mip, italic, charSet, outputPrecision, quality, pitch, face)
             Return fonts(key)
         End Function
