@@ -53,8 +53,8 @@ Partial Public Class nGE_MV
         sampleUi.AddStatic(ImpulseScaleStatic, String.Format("Impulse Speed: {0}%", intImpulse), 10, 188, 150, 14)
         AddHandler sampleUi.AddSlider(ImpulseScaleControl, 10, 202, 150, 18, -25, 100, intImpulse).ValueChanged, AddressOf OnImpulseChanged
 
-        AddHandler sampleUi.AddCheckBox(EnableAnimate, "Animate light", 10, 222, 100, 18, blnAnimateLight).Changed, AddressOf OnAnimateClick
-        AddHandler sampleUi.AddCheckBox(UseAIControl, "Use AI", 110, 222, 50, 18, blnUseAI).Changed, AddressOf OnAIChanged
+        AddHandler sampleUi.AddCheckBox(EnableAnimate, "Animate light", 10, 222, 92, 18, blnAnimateLight).Changed, AddressOf OnAnimateClick
+        AddHandler sampleUi.AddCheckBox(UseAIControl, "Use AI", 102, 222, 66, 18, blnUseAI).Changed, AddressOf OnAIChanged
         AddHandler sampleUi.AddCheckBox(EnableAutoRoll, "Auto roll", 10, 240, 150, 18, blnAutoRoll).Changed, AddressOf OnAutoRollClick
 
         ' Typed position and rotation of the next added object; empty boxes leave it random.
