@@ -221,11 +221,6 @@ Namespace Microsoft.DirectX.Direct3D
             dev = d : FileName = file : SizeInBytes = bytes
             If dev IsNot Nothing Then dev.TextureBytes += bytes
         End Sub
-        Public ReadOnly Property Disposed() As Boolean
-            Get
-                Return disposedValue
-            End Get
-        End Property
         Private disposedValue As Boolean
         Public Sub Dispose() Implements IDisposable.Dispose
             If Not disposedValue AndAlso dev IsNot Nothing Then dev.TextureBytes -= SizeInBytes
