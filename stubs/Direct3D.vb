@@ -321,7 +321,7 @@ Namespace Microsoft.DirectX.Direct3D
         End Sub
     End Class
 
-    ''' <summary>A System.Drawing font of that face, pixel height and weight.</summary>
+    ''' <summary>A System.Drawing font of that face, cell height in pixels and weight.</summary>
     Public Class Font
         Implements IDisposable
         Friend ReadOnly Device As Device
@@ -333,7 +333,9 @@ Namespace Microsoft.DirectX.Direct3D
             Device = d
             Dim style As FontStyle = If(weight >= FontWeight.Bold, FontStyle.Bold, FontStyle.Regular)
             If italic Then style = style Or FontStyle.Italic
-            GdiFont = New System.Drawing.Font(face, height, style, GraphicsUnit.Pixel)
+            ' As in Direct3D, the height is the cell height, ascent and descent, not the em size.
+            Dim family As FontFamily = New System.Drawing.Font(face, height, style, GraphicsUnit.Pixel).FontFamily
+            GdiFont = New System.Drawing.Font(family, CSng(height * family.GetEmHeight(style) / (family.GetCellAscent(style) + family.GetCellDescent(style))), style, GraphicsUnit.Pixel)
         End Sub
 
         Public Function DrawText(ByVal sprite As Sprite, ByVal text As String, ByVal x As Integer, ByVal y As Integer, ByVal color As Color) As Integer

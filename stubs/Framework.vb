@@ -272,14 +272,20 @@ Namespace Microsoft.Samples.DirectX.UtilityToolkit
             If windowValue IsNot Nothing Then windowValue.Close()
         End Sub
 
-        ''' <summary>Runs the window; each tick moves and renders a frame, then paints the back
-        ''' buffer. An exception closes the window and is thrown again here.</summary>
+        ''' <summary>Shows the window and handles its messages until it is closed; each tick
+        ''' moves and renders a frame, then paints the back buffer. An exception closes the window
+        ''' and is thrown again here. The loop watches the window itself, as Mono drops the quit
+        ''' message of Application.Run when the window's destruction is handled first.</summary>
         Public Sub MainLoop()
             Dim timer As New Timer() With {.Interval = 15}
             AddHandler timer.Tick, AddressOf Frame
             clock = Diagnostics.Stopwatch.StartNew()
             timer.Start()
-            Application.Run(windowValue)
+            windowValue.Show()
+            Do While windowValue.Created
+                Application.DoEvents()
+                Threading.Thread.Sleep(1)
+            Loop
             timer.Dispose()
             If failure IsNot Nothing Then Throw New InvalidOperationException(failure.Message, failure)
         End Sub

@@ -103,6 +103,6 @@ Public Class Viewer
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If runner.IsAlive Then Window.BeginInvoke(New Action(AddressOf Window.Close))
-        runner.Join(30000)
+        If Not runner.Join(30000) Then Throw New TimeoutException("The viewer did not end")
     End Sub
 End Class
