@@ -229,11 +229,24 @@ Namespace Microsoft.DirectX.Direct3D
     End Class
 
     Public Class TextureLoader
-        ''' <summary>Reads the file; a missing file throws, as the real loader does.</summary>
+        ''' <summary>Reads the file; a missing file, or one whose header is not that of an image
+        ''' of its kind, throws, as the real loader does.</summary>
         Public Shared Function FromFile(ByVal d As Device, ByVal file As String, ByVal width As Integer, ByVal height As Integer, _
                 ByVal mipLevels As Integer, ByVal use As Usage, ByVal fmt As Format, ByVal pool As Pool, _
                 ByVal filter As Filter, ByVal mipFilter As Filter, ByVal colorKey As Integer) As Texture
             Dim data() As Byte = IO.File.ReadAllBytes(file)
+            Dim magic As Func(Of Byte(), Boolean) = Function(m) data.Length > m.Length AndAlso data.Take(m.Length).SequenceEqual(m)
+            Dim image As Boolean
+            Select Case IO.Path.GetExtension(file).ToLowerInvariant()
+                Case ".png" : image = magic({&H89, &H50, &H4E, &H47, &HD, &HA, &H1A, &HA})
+                Case ".dds" : image = magic({&H44, &H44, &H53, &H20})
+                Case ".bmp" : image = magic({&H42, &H4D})
+                Case ".jpg", ".jpeg" : image = magic({&HFF, &HD8, &HFF})
+                Case ".tga" ' No magic: a colour map flag, an image type, a size and a pixel depth.
+                    image = data.Length > 18 AndAlso data(1) <= 1 AndAlso {1, 2, 3, 9, 10, 11}.Contains(data(2)) AndAlso _
+                        BitConverter.ToUInt16(data, 12) > 0 AndAlso BitConverter.ToUInt16(data, 14) > 0 AndAlso {8, 15, 16, 24, 32}.Contains(data(16))
+            End Select
+            If Not image Then Throw New IO.InvalidDataException(file & " is not an image of its kind")
             Return New Texture(d, IO.Path.GetFullPath(file), data.Length)
         End Function
     End Class

@@ -1,5 +1,5 @@
 ' Stand-in for the DirectX SDK sample framework (Microsoft.Samples.DirectX.UtilityToolkit) on
-' Windows Forms: a window, a timer-driven main loop and the device events.
+' Windows Forms: a window, the main loop and the device events.
 Imports System.Windows.Forms
 Imports Microsoft.DirectX.Direct3D
 
@@ -110,7 +110,11 @@ Namespace Microsoft.Samples.DirectX.UtilityToolkit
             If fw.Device IsNot Nothing Then e.Graphics.DrawImageUnscaled(fw.Device.BackBuffer, 0, 0)
         End Sub
 
+        ''' <summary>An edit box keeps the keys typed into it. Other controls leave the keys to
+        ''' the viewer, and a list does not pick by the letters, digits and signs it leaves.</summary>
         Protected Overrides Sub OnKeyDown(ByVal e As KeyEventArgs)
+            If TypeOf ActiveControl Is TextBox Then Return
+            If TypeOf ActiveControl Is System.Windows.Forms.ComboBox AndAlso ((e.KeyCode >= Keys.D0 AndAlso e.KeyCode <= Keys.Z) OrElse e.KeyCode >= Keys.OemSemicolon) Then e.SuppressKeyPress = True
             Try
                 MyBase.OnKeyDown(e)
             Catch ex As Exception
@@ -118,6 +122,7 @@ Namespace Microsoft.Samples.DirectX.UtilityToolkit
             End Try
         End Sub
         Protected Overrides Sub OnKeyUp(ByVal e As KeyEventArgs)
+            If TypeOf ActiveControl Is TextBox Then Return
             Try
                 MyBase.OnKeyUp(e)
             Catch ex As Exception
@@ -147,7 +152,6 @@ Namespace Microsoft.Samples.DirectX.UtilityToolkit
         Private exitCodeValue As Integer
         Private clock As Diagnostics.Stopwatch
         Private lastTime, fpsStart As Double, fpsFrames As Integer, fps As Single
-        Private inFrame As Boolean
         Private windowedSize As Size
         Private settingsDialog As Form
         Private showCursor, clipCursor, parseCommandLine, handleHotkeys, showErrors As Boolean
@@ -272,27 +276,32 @@ Namespace Microsoft.Samples.DirectX.UtilityToolkit
             If windowValue IsNot Nothing Then windowValue.Close()
         End Sub
 
-        ''' <summary>Shows the window and handles its messages until it is closed; each tick
-        ''' moves and renders a frame, then paints the back buffer. An exception closes the window
+        ''' <summary>Shows the window and handles its messages until it is closed; each pass
+        ''' moves and renders a frame, then paints the back buffer, so a message box shown from a
+        ''' handler or a frame pauses the frames until it closes. An exception closes the window
         ''' and is thrown again here. The loop watches the window itself, as Mono drops the quit
         ''' message of Application.Run when the window's destruction is handled first.</summary>
         Public Sub MainLoop()
-            Dim timer As New Timer() With {.Interval = 15}
-            AddHandler timer.Tick, AddressOf Frame
+            ' A timer ticks in a modal box's own loop too, and notes the box.
+            Dim boxShown As Boolean
+            Dim watch As New Timer() With {.Interval = 50, .Enabled = True}
+            AddHandler watch.Tick, Sub() boxShown = boxShown OrElse Application.OpenForms.Cast(Of Form)().Any(Function(f) f.Modal)
             clock = Diagnostics.Stopwatch.StartNew()
-            timer.Start()
             windowValue.Show()
-            Do While windowValue.Created
+            Do
                 Application.DoEvents()
-                Threading.Thread.Sleep(1)
+                If Not windowValue.Created Then Exit Do
+                ' Mono leaves the window without the keyboard once a modal box closes.
+                If boxShown Then boxShown = False : windowValue.Focus()
+                Frame()
+                Threading.Thread.Sleep(Math.Max(1, 15 - CInt((clock.Elapsed.TotalSeconds - lastTime) * 1000)))
             Loop
-            timer.Dispose()
+            watch.Dispose()
             If failure IsNot Nothing Then Throw New InvalidOperationException(failure.Message, failure)
         End Sub
 
-        Private Sub Frame(ByVal sender As Object, ByVal e As EventArgs)
-            If inFrame OrElse deviceValue Is Nothing OrElse failure IsNot Nothing Then Return
-            inFrame = True
+        Private Sub Frame()
+            If deviceValue Is Nothing OrElse failure IsNot Nothing Then Return
             Try
                 Dim t As Double = clock.Elapsed.TotalSeconds
                 Dim dt As Single = CSng(t - lastTime)
@@ -309,8 +318,6 @@ Namespace Microsoft.Samples.DirectX.UtilityToolkit
                 windowValue.Invalidate()
             Catch ex As Exception
                 Fail(ex)
-            Finally
-                inFrame = False
             End Try
         End Sub
 

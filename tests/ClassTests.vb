@@ -74,8 +74,8 @@ Public Class ClassTests
 
     <Fact()> Public Sub WellaRioFindsTexturesByNameAndDrawsOneSquare()
         Directory.CreateDirectory(Application.StartupPath & "/Gfx/WellaRio")
-        File.WriteAllBytes(Application.StartupPath & "/Gfx/WellaRio/flare.png", New Byte(9) {})
-        File.WriteAllBytes(Application.StartupPath & "/Gfx/WellaRio/glow.dds", New Byte(19) {})
+        File.Copy(Application.StartupPath & "/Gfx/ntBlack.png", Application.StartupPath & "/Gfx/WellaRio/flare.png", True)
+        File.WriteAllText(Application.StartupPath & "/Gfx/WellaRio/glow.dds", "DDS " & New String(" "c, 16))
         Dim fx As New nGE_WellaRio(dev)
         Dim vb As VertexBuffer = CType(Viewer.Get(fx, "vbWellaRio"), VertexBuffer)
         Assert.False(CBool(Viewer.Get(vb, "Locked")))

@@ -9,7 +9,7 @@ Public Class Viewer
     Private Const Any As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
     Private ReadOnly runner As Thread
     Public ExitCode As Integer = -1
-    Public ReadOnly Window As Form
+    Public Window As Form
     Public ReadOnly Framework As Microsoft.Samples.DirectX.UtilityToolkit.Framework
     Public ReadOnly View As nGE_MV
 
@@ -17,8 +17,10 @@ Public Class Viewer
         runner = New Thread(Sub() ExitCode = nGE_MV.Main())
         runner.SetApartmentState(ApartmentState.STA)
         runner.Start()
-        WaitFor(Function() Application.OpenForms.Count > 0)
-        Window = Application.OpenForms(0)
+        WaitFor(Function()
+                    Window = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().GetField("fw", Any) IsNot Nothing)
+                    Return Window IsNot Nothing
+                End Function)
         Framework = CType([Get](Window, "fw"), Microsoft.Samples.DirectX.UtilityToolkit.Framework)
         WaitFor(Function() [Get](Framework, "callback") IsNot Nothing AndAlso CInt([Get](Framework, "FrameNumber")) > 2)
         View = CType([Get](Framework, "callback"), nGE_MV)
@@ -29,10 +31,26 @@ Public Class Viewer
     End Function
     Public Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
         Dim until As Date = Date.Now.AddSeconds(30)
-        While Not condition()
+        Do
+            Try
+                If condition() Then Return
+            Catch ex As InvalidOperationException
+                ' The viewer's thread changed the list of forms during the look: look again.
+            End Try
             If Date.Now > until Then Throw New TimeoutException()
             Thread.Sleep(20)
-        End While
+        Loop
+    End Sub
+
+    ''' <summary>Waits for the message box with that title, closes it, and waits until it is gone.</summary>
+    Public Shared Sub CloseBox(ByVal title As String)
+        Dim box As Form = Nothing
+        WaitFor(Function()
+                    box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Text = title AndAlso f.Visible)
+                    Return box IsNot Nothing
+                End Function)
+        box.BeginInvoke(New Action(AddressOf box.Close))
+        WaitFor(Function() Not Application.OpenForms.Cast(Of Form)().Contains(box))
     End Sub
 
     Public Function Run(Of T)(ByVal f As Func(Of T)) As T

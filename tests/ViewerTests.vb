@@ -93,6 +93,44 @@ Public Class ViewerTests
         End Using
     End Sub
 
+    <Fact()> Public Sub BrokenModelFileShowsItsMessageAndAddsTheTextMeshInItsPlace()
+        Dim folder As String = Application.StartupPath & "/Gfx/Models/Federation/Bases/Wreck"
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(folder & "/Wreck.x", "xof 0303txt 0032 Mesh Wreck { 4; -4;0.0;-4;,")
+        Try
+            Using v As New Viewer()
+                Dim textMesh As Integer = CInt(v.Field("intPolyCount"))
+                v.Pick(15, "Bases") : v.Pick(16, "Wreck")
+                v.Window.BeginInvoke(New Action(Sub() CType(v.Control(7), Button).PerformClick()))
+                Viewer.CloseBox("Error Loading Model")
+                v.Frames(3)
+                Assert.Equal("Wreck", v.Objects()(0).Name)
+                Assert.Equal(2 * textMesh, v.Field("intPolyCount"))
+                Assert.Equal(0, v.Quit())
+            End Using
+        Finally
+            Directory.SetCurrentDirectory(Application.StartupPath)
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact()> Public Sub CorruptNebulaShowsTheNebulasMessageAndTheViewerRunsOn()
+        Dim bad As String = Application.StartupPath & "/Gfx/Environments/Nebulas/Bad.tga"
+        File.WriteAllText(bad, "not an image")
+        Try
+            Dim box As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() Viewer.CloseBox("Invaid Nebulas"))
+            Using v As New Viewer()
+                box.Wait()
+                v.Pick(17, "Bad")
+                v.Frames(3)
+                Assert.Equal({0, 0, 0, 0, 0, 0}, nGE_MV.intNeb)
+                Assert.Equal(0, v.Quit())
+            End Using
+        Finally
+            File.Delete(bad)
+        End Try
+    End Sub
+
     <Fact()> Public Sub BackgroundListSwitchesAndTheFirstObjectRerollsIt()
         Using v As New Viewer()
             Assert.Equal({-1, -1, -1, -1, -1, -1}, nGE_MV.intNeb)
@@ -258,11 +296,7 @@ Public Class ViewerTests
             v.Click(1)
             Assert.Equal(1024, v.Framework.BackBufferSurfaceDescription.Width)
             v.Window.BeginInvoke(New Action(Sub() CType(v.Control(3), Button).PerformClick()))
-            Viewer.WaitFor(Function() Application.OpenForms.Count > 1 AndAlso Application.OpenForms(1).Visible)
-            Dim warning As Form = Application.OpenForms(1)
-            Assert.Equal("WellaRio-GE Model Viewer", warning.Text)
-            warning.BeginInvoke(New Action(AddressOf warning.Close))
-            Viewer.WaitFor(Function() Application.OpenForms.Count = 1)
+            Viewer.CloseBox("WellaRio-GE Model Viewer")
             Assert.StartsWith("REF", v.Framework.DeviceStats)
             v.Click(4)
             Assert.True(v.Framework.IsD3DSettingsDialogShowing)
