@@ -275,13 +275,13 @@ Public Class nGE_Model
     End Function
 
     ''' <summary>
-    ''' Speeds up by 0.15 per call and slows down by 0.25. A value within ±0.01 snaps to 0 only
-    ''' while slowing down.
+    ''' Speeds up by 0.15 per call and slows down by 0.25, stopping at the target speed. A value
+    ''' within ±0.01 snaps to 0 only while slowing down.
     ''' </summary>
     Private Sub CalculateSpeed()
-        If sngSpeed < sngSetSpeed Then sngSpeed += (sngSpeedAccel * 15.0!)
+        If sngSpeed < sngSetSpeed Then sngSpeed = Math.Min(sngSpeed + (sngSpeedAccel * 15.0!), sngSetSpeed)
         If sngSpeed > sngSetSpeed Then
-            sngSpeed -= (sngSpeedAccel * 25.0!)
+            sngSpeed = Math.Max(sngSpeed - (sngSpeedAccel * 25.0!), sngSetSpeed)
             If sngSpeed < 0.01 And sngSpeed > -0.01 Then sngSpeed = 0.0!
         End If
     End Sub
@@ -516,7 +516,9 @@ Public Class nGE_Model
             tempMesh = mModel.Clone(mModel.Options.Value, mModel.VertexFormat Or VertexFormats.Normal Or ShipVertex.Format, Dev)
             ' Clean needs the adjacency from FromFile and writes new adjacency back to adj.
             ' ProgressiveMesh below uses that new adjacency.
+            Dim clonedMesh As Mesh = tempMesh
             tempMesh = Mesh.Clean(CleanType.Simplification, tempMesh, adj, adj)
+            clonedMesh.Dispose()
             tempMesh.Validate(adj)
 
             ' The original mesh is disposed only after Clone has copied it.
@@ -545,6 +547,7 @@ Public Class nGE_Model
 
             Dim tmpFont As System.Drawing.Font = New System.Drawing.Font("Arial", 64, FontStyle.Bold)
             mModel = Mesh.TextFromFont(Dev, tmpFont, "WellaRio-GE", 0.001, 0.25)
+            tmpFont.Dispose()
 
             ShipPos.Z = 150
             ShipPos.X = 5
@@ -732,7 +735,7 @@ Public Class nGE_Model
             objectRadius = Geometry.ComputeBoundingSphere( _
                         vtxBuffer, _
                         mesh.NumberVertices, _
-                        VertexFormats.Normal, objectCenter) * 1.0F
+                        mesh.VertexFormat, objectCenter) * 1.0F
             Radius = objectRadius
             ' The computed centre Z is replaced, so the centering translation is always -100
             ' on Z.

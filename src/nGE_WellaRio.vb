@@ -43,7 +43,7 @@ Partial Public Class nGE_WellaRio
         sngSize *= 10.01
         Dev.VertexFormat = CustomVertex.PositionTextured.Format
         Dev.SetTexture(0, WellaRioTexture(GetIndexNum(strName)))
-        WellaRioRotMatrix = Matrix.RotationYawPitchRoll(0, CSng(Math.PI / 2), CSng(Math.PI / 2))
+        WellaRioRotMatrix = Matrix.RotationYawPitchRoll(0, CSng(Math.PI / 2), CSng(Math.PI / 2)) * WellaRioRotMatrix
         WellaRioRotMatrix *= Matrix.Scaling(sngSize, sngSize, sngSize)
         WellaRioMatrix = Matrix.Translation(vPosition)
         WellaRioMatrix *= WellaRioRotMatrix
@@ -67,10 +67,8 @@ Partial Public Class nGE_WellaRio
         System.IO.Directory.SetCurrentDirectory(Application.StartupPath & "\Gfx\WellaRio\")
         ReDim Preserve WellaRioTexture(TextureIndex)
         ReDim Preserve WellaRioName(TextureIndex)
-        WellaRioTexture(TextureIndex) = TextureLoader.FromFile(Dev, strFileName, 1, 1, 0, 0, Format, Pool.Managed, Filter.Linear, Filter.Linear, 0)
-        ' A file name with no "." makes Substring throw after the arrays grew. TextureIndex is
-        ' then not advanced, so the next call reuses this slot.
-        WellaRioName(TextureIndex) = strFileName.Substring(0, strFileName.LastIndexOf("."))
+        WellaRioTexture(TextureIndex) = TextureLoader.FromFile(Dev, strFileName, 0, 0, 0, 0, Format, Pool.Managed, Filter.Linear, Filter.Linear, 0)
+        WellaRioName(TextureIndex) = System.IO.Path.ChangeExtension(strFileName, Nothing)
         TextureIndex += 1
     End Sub
     Public Sub New(ByVal Dev As Device)

@@ -377,9 +377,9 @@ Partial Public Class nGE_MV
     End Sub
 
     ''' <summary>
-    ''' The main model and resource manager are disposed only when shipMesh exists. mObject and
-    ''' meshEnv are set to Nothing, so the next added object starts again at index 0 and rerolls the
-    ''' background.
+    ''' What OnCreateDevice made, the main model, the resource manager, the loading font, the space
+    ''' box and its textures, is disposed only when shipMesh exists. mObject and meshEnv are set to
+    ''' Nothing, so the next added object starts again at index 0 and rerolls the background.
     ''' </summary>
     Private Sub OnDestroyDevice(ByVal sender As Object, ByVal e As EventArgs)
         Microsoft.Samples.DirectX.UtilityToolkit.DirectionWidget.OnDestroyDevice()
@@ -390,6 +390,15 @@ Partial Public Class nGE_MV
             mModel.Dispose()
             rmResources.Dispose()
 
+            LoadingFont.Dispose()
+            mSpace.Dispose()
+            texSpace.Dispose()
+            texInvSpace.Dispose()
+            ' A nebula that fails to load next time leaves its slot Nothing, as on the first load.
+            For c As Integer = 0 To texNeb.Length - 1
+                If Not texNeb(c) Is Nothing Then texNeb(c).Dispose()
+                texNeb(c) = Nothing
+            Next
         End If
 
 
@@ -514,10 +523,9 @@ Partial Public Class nGE_MV
                 fxModel.End()
             End If
 
-            ' Output statistics
+            ' Output statistics, and the dialogs while the help shows
+            RenderText()
             If isHelpShowing Then
-                RenderText()
-
                 hud.OnRender(elapsedTime)
                 sampleUi.OnRender(elapsedTime)
 

@@ -215,11 +215,14 @@ Namespace Microsoft.DirectX.Direct3D
         Implements IDisposable
         Public ReadOnly FileName As String
         Public ReadOnly SizeInBytes As Integer
+        Friend ReadOnly Width, Height As Integer
         Private ReadOnly dev As Device
 
-        Friend Sub New(ByVal d As Device, ByVal file As String, ByVal bytes As Integer)
-            dev = d : FileName = file : SizeInBytes = bytes
-            If dev IsNot Nothing Then dev.TextureBytes += bytes
+        ''' <summary>Dxt5 takes 16 bytes a block of 4x4 texels, other formats 4 bytes a texel.</summary>
+        Friend Sub New(ByVal d As Device, ByVal file As String, ByVal w As Integer, ByVal h As Integer, ByVal fmt As Format)
+            dev = d : FileName = file : Width = w : Height = h
+            SizeInBytes = If(fmt = Format.Dxt5, 16 * ((w + 3) \ 4) * ((h + 3) \ 4), 4 * w * h)
+            If dev IsNot Nothing Then dev.TextureBytes += SizeInBytes
         End Sub
         Private disposedValue As Boolean
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -230,7 +233,7 @@ Namespace Microsoft.DirectX.Direct3D
 
     Public Class TextureLoader
         ''' <summary>Reads the file; a missing file, or one whose header is not that of an image
-        ''' of its kind, throws, as the real loader does.</summary>
+        ''' of its kind, throws, as the real loader does. A width or height of 0 takes the image's own.</summary>
         Public Shared Function FromFile(ByVal d As Device, ByVal file As String, ByVal width As Integer, ByVal height As Integer, _
                 ByVal mipLevels As Integer, ByVal use As Usage, ByVal fmt As Format, ByVal pool As Pool, _
                 ByVal filter As Filter, ByVal mipFilter As Filter, ByVal colorKey As Integer) As Texture
@@ -247,7 +250,16 @@ Namespace Microsoft.DirectX.Direct3D
                         BitConverter.ToUInt16(data, 12) > 0 AndAlso BitConverter.ToUInt16(data, 14) > 0 AndAlso {8, 15, 16, 24, 32}.Contains(data(16))
             End Select
             If Not image Then Throw New IO.InvalidDataException(file & " is not an image of its kind")
-            Return New Texture(d, IO.Path.GetFullPath(file), data.Length)
+            Dim dims As Size
+            Select Case IO.Path.GetExtension(file).ToLowerInvariant()
+                Case ".dds" : dims = New Size(BitConverter.ToInt32(data, 16), BitConverter.ToInt32(data, 12))
+                Case ".tga" : dims = New Size(BitConverter.ToUInt16(data, 12), BitConverter.ToUInt16(data, 14))
+                Case Else
+                    Using img As System.Drawing.Image = System.Drawing.Image.FromStream(New IO.MemoryStream(data), False, False)
+                        dims = img.Size
+                    End Using
+            End Select
+            Return New Texture(d, IO.Path.GetFullPath(file), If(width = 0, dims.Width, width), If(height = 0, dims.Height, height), fmt)
         End Function
     End Class
 
@@ -440,13 +452,13 @@ Namespace Microsoft.DirectX.Direct3D
     End Class
 
     Public Class Geometry
-        ''' <summary>Centre is the mean of the positions (three floats each), radius the largest
-        ''' distance from it.</summary>
+        ''' <summary>Centre is the mean of the positions, radius the largest distance from it. Each
+        ''' vertex takes VertexSize(format) bytes, the position its first three floats.</summary>
         Public Shared Function ComputeBoundingSphere(ByVal stream As GraphicsStream, ByVal count As Integer, ByVal format As VertexFormats, ByRef center As Vector3) As Single
             Dim pts As New List(Of Vector3)
-            stream.Position = 0
             Dim r As New IO.BinaryReader(stream)
             For i As Integer = 0 To count - 1
+                stream.Position = i * VertexSize(format)
                 pts.Add(New Vector3(r.ReadSingle(), r.ReadSingle(), r.ReadSingle()))
             Next
             center = Vector3.Empty
@@ -459,6 +471,11 @@ Namespace Microsoft.DirectX.Direct3D
                 radius = Math.Max(radius, Vector3.Length(p - center))
             Next
             Return radius
+        End Function
+
+        ''' <summary>Bytes a vertex: 12 for the position, 12 for a normal, 8 a texture set.</summary>
+        Friend Shared Function VertexSize(ByVal format As VertexFormats) As Integer
+            Return If((format And VertexFormats.Position) <> 0, 12, 0) + If((format And VertexFormats.Normal) <> 0, 12, 0) + 8 * ((format >> 8) And &HF)
         End Function
     End Class
 End Namespace

@@ -279,12 +279,14 @@ Namespace Microsoft.DirectX.Direct3D
             subsets = sorted.Select(Function(f) subsets(f)).ToList()
         End Sub
 
-        ''' <summary>A stream of the positions, three floats each.</summary>
+        ''' <summary>A stream of the vertices in VertexFormat's layout: the position first, then
+        ''' the normal and texture sets, which this mesh keeps as zeros.</summary>
         Public Function LockVertexBuffer(ByVal flags As LockFlags) As GraphicsStream
             Dim s As New GraphicsStream()
             Dim w As New IO.BinaryWriter(s)
             For Each p As Vector3 In positions
                 w.Write(p.X) : w.Write(p.Y) : w.Write(p.Z)
+                w.Write(New Byte(Geometry.VertexSize(VertexFormat) - 13) {})
             Next
             w.Flush()
             s.Position = 0

@@ -75,7 +75,9 @@ Public Class ClassTests
     <Fact()> Public Sub WellaRioFindsTexturesByNameAndDrawsOneSquare()
         Directory.CreateDirectory(Application.StartupPath & "/Gfx/WellaRio")
         File.Copy(Application.StartupPath & "/Gfx/ntBlack.png", Application.StartupPath & "/Gfx/WellaRio/flare.png", True)
-        File.WriteAllText(Application.StartupPath & "/Gfx/WellaRio/glow.dds", "DDS " & New String(" "c, 16))
+        Dim dds(127) As Byte ' "DDS ", then a header whose height and width are 4.
+        Text.Encoding.ASCII.GetBytes("DDS ").CopyTo(dds, 0) : dds(12) = 4 : dds(16) = 4
+        File.WriteAllBytes(Application.StartupPath & "/Gfx/WellaRio/glow.dds", dds)
         Dim fx As New nGE_WellaRio(dev)
         Dim vb As VertexBuffer = CType(Viewer.Get(fx, "vbWellaRio"), VertexBuffer)
         Assert.False(CBool(Viewer.Get(vb, "Locked")))
@@ -90,12 +92,16 @@ Public Class ClassTests
         Assert.Equal(35.0F, v.Max(Function(p) p.X))
         fx.AddTextureFX(dev, "flare.png")
         fx.AddTextureFX(dev, "glow.dds")
+        ' Effect textures keep the image's own size (flare.png is 2x2).
+        Assert.Equal(2, CInt(Viewer.Get(fx.WellaRioTexture(0), "Width")))
         Assert.Equal(1, fx.GetIndexNum("glow"))
         Assert.Equal(0, fx.GetIndexNum("flare"))
         Assert.Equal(0, fx.GetIndexNum("unknown"))
         dev.BeginScene()
         fx.RenderWellaRio(dev, "glow", 2, New Vector3(1, 2, 3), Matrix.Identity)
-        fx.RenderWellaRio(dev, "glow", 2, New Vector3(1, 2, 3), Matrix.Identity, "Other")
+        Dim unturned As Matrix = dev.Transform.World
+        fx.RenderWellaRio(dev, "glow", 2, New Vector3(1, 2, 3), Matrix.RotationYawPitchRoll(1, 0, 0), "Other")
+        Assert.NotEqual(unturned, dev.Transform.World)
         Assert.Equal(2, Triangles())
         Assert.Same(fx.WellaRioTexture(1), CType(Viewer.Get(dev, "Textures"), Texture())(0))
     End Sub

@@ -58,6 +58,11 @@ Public Class ViewerTests
             Assert.Equal(0, v.Run(Function() Orange(v, New Rectangle(400, 670, 300, 60))))
             Assert.Equal(8, nGE_MV.rmResources.TextureMaps.Length)
             Assert.Equal(1.0F, v.Model.Scale)
+            ' Loading again frees what the last load made: the texture memory comes back the same.
+            Dim free As Integer = v.Run(Function() v.Framework.Device.AvailableTextureMemory)
+            v.Click(8)
+            v.Frames(10)
+            Assert.Equal(free, v.Run(Function() v.Framework.Device.AvailableTextureMemory))
             v.Pick(14, "Planets")
             v.Click(8)
             Assert.Equal("Terra", v.Model.Name)
