@@ -239,8 +239,8 @@ Namespace Microsoft.DirectX.Direct3D
                 ByVal filter As Filter, ByVal mipFilter As Filter, ByVal colorKey As Integer) As Texture
             Dim data() As Byte = IO.File.ReadAllBytes(file)
             Dim magic As Func(Of Byte(), Boolean) = Function(m) data.Length > m.Length AndAlso data.Take(m.Length).SequenceEqual(m)
-            Dim image As Boolean
-            Select Case IO.Path.GetExtension(file).ToLowerInvariant()
+            Dim image As Boolean, ext As String = IO.Path.GetExtension(file).ToLowerInvariant()
+            Select Case ext
                 Case ".png" : image = magic({&H89, &H50, &H4E, &H47, &HD, &HA, &H1A, &HA})
                 Case ".dds" : image = magic({&H44, &H44, &H53, &H20})
                 Case ".bmp" : image = magic({&H42, &H4D})
@@ -251,7 +251,7 @@ Namespace Microsoft.DirectX.Direct3D
             End Select
             If Not image Then Throw New IO.InvalidDataException(file & " is not an image of its kind")
             Dim dims As Size
-            Select Case IO.Path.GetExtension(file).ToLowerInvariant()
+            Select Case ext
                 Case ".dds" : dims = New Size(BitConverter.ToInt32(data, 16), BitConverter.ToInt32(data, 12))
                 Case ".tga" : dims = New Size(BitConverter.ToUInt16(data, 12), BitConverter.ToUInt16(data, 14))
                 Case Else
