@@ -456,9 +456,9 @@ Namespace Microsoft.DirectX.Direct3D
         ''' vertex takes VertexSize(format) bytes, the position its first three floats.</summary>
         Public Shared Function ComputeBoundingSphere(ByVal stream As GraphicsStream, ByVal count As Integer, ByVal format As VertexFormats, ByRef center As Vector3) As Single
             Dim pts As New List(Of Vector3)
-            Dim r As New IO.BinaryReader(stream)
+            Dim r As New IO.BinaryReader(stream), stride As Integer = VertexSize(format)
             For i As Integer = 0 To count - 1
-                stream.Position = i * VertexSize(format)
+                stream.Position = i * stride
                 pts.Add(New Vector3(r.ReadSingle(), r.ReadSingle(), r.ReadSingle()))
             Next
             center = Vector3.Empty

@@ -284,9 +284,10 @@ Namespace Microsoft.DirectX.Direct3D
         Public Function LockVertexBuffer(ByVal flags As LockFlags) As GraphicsStream
             Dim s As New GraphicsStream()
             Dim w As New IO.BinaryWriter(s)
+            Dim rest(Geometry.VertexSize(VertexFormat) - 13) As Byte
             For Each p As Vector3 In positions
                 w.Write(p.X) : w.Write(p.Y) : w.Write(p.Z)
-                w.Write(New Byte(Geometry.VertexSize(VertexFormat) - 13) {})
+                w.Write(rest)
             Next
             w.Flush()
             s.Position = 0
