@@ -194,7 +194,7 @@ Public Class nGE_Model
 #End Region
 
     'Ship's destination
-    Private sngDestPoint As Vector3
+    Private vDestPoint As Vector3
 
     Private sngPowerLevel As Single = -255.0!
 

@@ -63,13 +63,13 @@ Partial Public Class nGE_MV
 
     Private Const MaxNumberLights As Integer = 3
     Private lightControl(3) As Microsoft.Samples.DirectX.UtilityToolkit.DirectionWidget
-    Private intBumpScale As Single
+    Private sngBumpScale As Single
     Private numberActiveLights As Integer
     Private activeLight As Integer
     Private blnAnimateLight As Boolean
     Private intPowerAmount As Integer = 100
     Private intImpulse As Integer = 0
-    Private intDiff As Single = 0.1F
+    Private sngDiff As Single = 0.1F
     Private vLightPos As Vector4
 
     'UI ID
@@ -448,7 +448,7 @@ Partial Public Class nGE_MV
 
             fxModel.Technique = EffectHandle.FromString("ModelShader")
             fxPlanet.Technique = EffectHandle.FromString("PlanetShader")
-            fxModel.SetValue(EffectHandle.FromString("Bumpy"), intBumpScale)
+            fxModel.SetValue(EffectHandle.FromString("Bumpy"), sngBumpScale)
 
             ' Render scene
             num = fxModel.Begin(FX.None)
@@ -805,10 +805,10 @@ Partial Public Class nGE_MV
         strDebug = "Function OnLightScaleChanged"
         Dim sld As Microsoft.Samples.DirectX.UtilityToolkit.Slider = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.Slider)
         ' The slider value is scaled by 0.1, so 15 gives a bump scale of 1.5.
-        intBumpScale = Convert.ToSingle(sld.Value * 0.1F)
+        sngBumpScale = Convert.ToSingle(sld.Value * 0.1F)
         Dim pStatic As Microsoft.Samples.DirectX.UtilityToolkit.StaticText
         pStatic = sampleUi.GetStaticText(BumpScaleStatic)
-        pStatic.SetText(String.Format("Bump scale: {0}", intBumpScale.ToString("f2", CultureInfo.CurrentUICulture)))
+        pStatic.SetText(String.Format("Bump scale: {0}", sngBumpScale.ToString("f2", CultureInfo.CurrentUICulture)))
     End Sub
 
     Private Sub OnPowerAmountChanged(ByVal sender As Object, ByVal e As EventArgs)

@@ -45,9 +45,9 @@ Partial Public Class nGE_MV
 
         ' The slider value is ten times the bump scale. The impulse slider reaches -25, the
         ' "1/4 Reverse" speed.
-        intBumpScale = 1.0F
-        sampleUi.AddStatic(BumpScaleStatic, String.Format("Bump scale: {0}", intBumpScale.ToString("f2", CultureInfo.CurrentUICulture)), 10, 120, 150, 14)
-        AddHandler sampleUi.AddSlider(BumpScaleControl, 10, 134, 150, 18, 0, 50, CInt(intBumpScale * 10)).ValueChanged, AddressOf OnBumpScaleChanged
+        sngBumpScale = 1.0F
+        sampleUi.AddStatic(BumpScaleStatic, String.Format("Bump scale: {0}", sngBumpScale.ToString("f2", CultureInfo.CurrentUICulture)), 10, 120, 150, 14)
+        AddHandler sampleUi.AddSlider(BumpScaleControl, 10, 134, 150, 18, 0, 50, CInt(sngBumpScale * 10)).ValueChanged, AddressOf OnBumpScaleChanged
         sampleUi.AddStatic(PowerScaleStatic, String.Format("Power Level: {0}%", intPowerAmount), 10, 154, 150, 14)
         AddHandler sampleUi.AddSlider(PowerScaleControl, 10, 168, 150, 18, 0, 100, intPowerAmount).ValueChanged, AddressOf OnPowerAmountChanged
         sampleUi.AddStatic(ImpulseScaleStatic, String.Format("Impulse Speed: {0}%", intImpulse), 10, 188, 150, 14)
