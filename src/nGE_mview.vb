@@ -802,7 +802,7 @@ Partial Public Class nGE_MV
     End Sub
 
     Private Sub OnBumpScaleChanged(ByVal sender As Object, ByVal e As EventArgs)
-        strDebug = "Function OnLightScaleChanged"
+        strDebug = "Function OnBumpScaleChanged"
         Dim sld As Microsoft.Samples.DirectX.UtilityToolkit.Slider = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.Slider)
         ' The slider value is scaled by 0.1, so 15 gives a bump scale of 1.5.
         sngBumpScale = Convert.ToSingle(sld.Value * 0.1F)
@@ -835,7 +835,7 @@ Partial Public Class nGE_MV
 
     Private Sub OnLoadObjectClick(ByVal sender As Object, ByVal e As EventArgs)
 
-        strDebug = "Function OnLoadModelClick"
+        strDebug = "Function OnLoadObjectClick"
 
         Dim b As Integer
 
@@ -975,7 +975,7 @@ Partial Public Class nGE_MV
     End Sub
 
     Private Sub OnAIChanged(ByVal sender As Object, ByVal e As EventArgs)
-        strDebug = "Function OnAIClicked"
+        strDebug = "Function OnAIChanged"
         Dim chk As Microsoft.Samples.DirectX.UtilityToolkit.Checkbox = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.Checkbox)
         blnUseAI = chk.IsChecked
     End Sub
@@ -993,7 +993,7 @@ Partial Public Class nGE_MV
     End Sub
 
     Private Sub OnPosYChanged(ByVal sender As Object, ByVal e As EventArgs)
-        strDebug = "Function OnPosXChanged"
+        strDebug = "Function OnPosYChanged"
 
         Dim txtBox As Microsoft.Samples.DirectX.UtilityToolkit.EditBox = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.EditBox)
 
@@ -1003,7 +1003,7 @@ Partial Public Class nGE_MV
     End Sub
 
     Private Sub OnPosZChanged(ByVal sender As Object, ByVal e As EventArgs)
-        strDebug = "Function OnPosXChanged"
+        strDebug = "Function OnPosZChanged"
 
         Dim txtBox As Microsoft.Samples.DirectX.UtilityToolkit.EditBox = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.EditBox)
 
@@ -1013,7 +1013,7 @@ Partial Public Class nGE_MV
     End Sub
 
     Private Sub OnRotXChanged(ByVal sender As Object, ByVal e As EventArgs)
-        strDebug = "Function OnPosXChanged"
+        strDebug = "Function OnRotXChanged"
 
         Dim txtBox As Microsoft.Samples.DirectX.UtilityToolkit.EditBox = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.EditBox)
 
@@ -1023,7 +1023,7 @@ Partial Public Class nGE_MV
     End Sub
 
     Private Sub OnRotYChanged(ByVal sender As Object, ByVal e As EventArgs)
-        strDebug = "Function OnPosXChanged"
+        strDebug = "Function OnRotYChanged"
 
         Dim txtBox As Microsoft.Samples.DirectX.UtilityToolkit.EditBox = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.EditBox)
 
@@ -1033,7 +1033,7 @@ Partial Public Class nGE_MV
     End Sub
 
     Private Sub OnRotZChanged(ByVal sender As Object, ByVal e As EventArgs)
-        strDebug = "Function OnPosXChanged"
+        strDebug = "Function OnRotZChanged"
 
         Dim txtBox As Microsoft.Samples.DirectX.UtilityToolkit.EditBox = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.EditBox)
 
