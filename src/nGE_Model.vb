@@ -502,7 +502,6 @@ Public Class nGE_Model
     'Creates the Mesh for the Object and Loads Textures
     Public Function LoadModel(ByVal Dev As Device, ByVal strRace As String, ByVal strType As String, ByVal strName As String) As Mesh
         Dim adj As GraphicsStream = Nothing
-        Dim nuEpsilon As WeldEpsilons = New WeldEpsilons
         Dim tempMesh As Mesh = Nothing
 
 
@@ -726,17 +725,15 @@ Public Class nGE_Model
     Private Sub CalculateBoundingSphere(ByVal mesh As Mesh)
         Dim vtxBuffer As GraphicsStream = Nothing
         Dim objectCenter As Vector3
-        Dim objectRadius As Single = 0
         Dim CenterMatrix As Matrix
         vtxBuffer = mesh.LockVertexBuffer(LockFlags.None)
 
         'Calculate bounding Sphere
         Try
-            objectRadius = Geometry.ComputeBoundingSphere( _
+            Radius = Geometry.ComputeBoundingSphere( _
                         vtxBuffer, _
                         mesh.NumberVertices, _
-                        mesh.VertexFormat, objectCenter) * 1.0F
-            Radius = objectRadius
+                        mesh.VertexFormat, objectCenter)
             ' The computed centre Z is replaced, so the centering translation is always -100
             ' on Z.
             objectCenter.Z = 100

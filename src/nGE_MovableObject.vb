@@ -109,9 +109,9 @@ Public Class nGE_MovableObject
         ' Renormalizing stops length drift over repeated calls. If forward ends up zero length, fC
         ' is zero and the row becomes NaN.
         fC = CSng(Math.Sqrt(pModelSpace.M31 * pModelSpace.M31 + pModelSpace.M32 * pModelSpace.M32 + pModelSpace.M33 * pModelSpace.M33))
-        pModelSpace.M31 = CSng(pModelSpace.M31 / fC)
-        pModelSpace.M32 = CSng(pModelSpace.M32 / fC)
-        pModelSpace.M33 = CSng(pModelSpace.M33 / fC)
+        pModelSpace.M31 = pModelSpace.M31 / fC
+        pModelSpace.M32 = pModelSpace.M32 / fC
+        pModelSpace.M33 = pModelSpace.M33 / fC
 
         ' The up row was overwritten by its scaled copy above, so it is rebuilt as forward x left
         ' to stay perpendicular to both.
@@ -119,9 +119,9 @@ Public Class nGE_MovableObject
         pModelSpace.M22 = pModelSpace.M33 * pModelSpace.M11 - pModelSpace.M31 * pModelSpace.M13
         pModelSpace.M23 = pModelSpace.M31 * pModelSpace.M12 - pModelSpace.M32 * pModelSpace.M11
         fC = CSng(Math.Sqrt(pModelSpace.M21 * pModelSpace.M21 + pModelSpace.M22 * pModelSpace.M22 + pModelSpace.M23 * pModelSpace.M23))
-        pModelSpace.M21 = CSng(pModelSpace.M21 / fC)
-        pModelSpace.M22 = CSng(pModelSpace.M22 / fC)
-        pModelSpace.M23 = CSng(pModelSpace.M23 / fC)
+        pModelSpace.M21 = pModelSpace.M21 / fC
+        pModelSpace.M22 = pModelSpace.M22 / fC
+        pModelSpace.M23 = pModelSpace.M23 / fC
     End Sub
     Public Sub yaw(ByVal fAngle As Double)
         Dim fC As Single
@@ -140,9 +140,9 @@ Public Class nGE_MovableObject
         pModelSpace.M33 += pModelSpace.M13
 
         fC = CSng(Math.Sqrt(pModelSpace.M31 * pModelSpace.M31 + pModelSpace.M32 * pModelSpace.M32 + pModelSpace.M33 * pModelSpace.M33))
-        pModelSpace.M31 = CSng(pModelSpace.M31 / fC)
-        pModelSpace.M32 = CSng(pModelSpace.M32 / fC)
-        pModelSpace.M33 = CSng(pModelSpace.M33 / fC)
+        pModelSpace.M31 = pModelSpace.M31 / fC
+        pModelSpace.M32 = pModelSpace.M32 / fC
+        pModelSpace.M33 = pModelSpace.M33 / fC
 
         ' Left is rebuilt as -(forward x up), the sign alignToVectors uses, hence the division by
         ' -fC.
@@ -150,9 +150,9 @@ Public Class nGE_MovableObject
         pModelSpace.M12 = pModelSpace.M33 * pModelSpace.M21 - pModelSpace.M31 * pModelSpace.M23
         pModelSpace.M13 = pModelSpace.M31 * pModelSpace.M22 - pModelSpace.M32 * pModelSpace.M21
         fC = CSng(Math.Sqrt(pModelSpace.M11 * pModelSpace.M11 + pModelSpace.M12 * pModelSpace.M12 + pModelSpace.M13 * pModelSpace.M13))
-        pModelSpace.M11 = CSng(pModelSpace.M11 / (fC * -1))
-        pModelSpace.M12 = CSng(pModelSpace.M12 / (fC * -1))
-        pModelSpace.M13 = CSng(pModelSpace.M13 / (fC * -1))
+        pModelSpace.M11 = pModelSpace.M11 / (fC * -1)
+        pModelSpace.M12 = pModelSpace.M12 / (fC * -1)
+        pModelSpace.M13 = pModelSpace.M13 / (fC * -1)
     End Sub
     Public Sub roll(ByVal fAngle As Double)
         Dim fC As Single
@@ -177,9 +177,9 @@ Public Class nGE_MovableObject
         pModelSpace.M22 = pModelSpace.M33 * pModelSpace.M11 - pModelSpace.M31 * pModelSpace.M13
         pModelSpace.M23 = pModelSpace.M31 * pModelSpace.M12 - pModelSpace.M32 * pModelSpace.M11
         fC = CSng(Math.Sqrt(pModelSpace.M21 * pModelSpace.M21 + pModelSpace.M22 * pModelSpace.M22 + pModelSpace.M23 * pModelSpace.M23))
-        pModelSpace.M21 = CSng(pModelSpace.M21 / fC)
-        pModelSpace.M22 = CSng(pModelSpace.M22 / fC)
-        pModelSpace.M23 = CSng(pModelSpace.M23 / fC)
+        pModelSpace.M21 = pModelSpace.M21 / fC
+        pModelSpace.M22 = pModelSpace.M22 / fC
+        pModelSpace.M23 = pModelSpace.M23 / fC
     End Sub
 
     Public Function getWorldRight() As Vector3

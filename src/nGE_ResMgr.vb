@@ -38,36 +38,31 @@ Public Class nGE_ResMgr
     ''' "\Gfx\".
     ''' </summary>
     Public Function GetTextureIndex(ByVal Dev As Device, ByVal strPath As String, ByVal strFileName As String) As Integer
-        Dim blnIsTextureLoaded As Boolean
         Dim i As Integer
 
         For i = 0 To strTextureFiles.Length - 1
             ' Path and name are compared concatenated, so the same file split differently between
             ' them is loaded again.
             If (strPath & strFileName) = (strTexturePaths(i) & strTextureFiles(i)) Then
-                blnIsTextureLoaded = True
                 Return i
             End If
         Next
 
-        If blnIsTextureLoaded = False Then
+        ' Names share the texture's index, so slots 0 to 3 of the name arrays hold no name and
+        ' the first file loaded gets index 4.
+        i = TextureMaps.Length
 
-            ' Names share the texture's index, so slots 0 to 3 of the name arrays hold no name and
-            ' the first file loaded gets index 4.
-            i = TextureMaps.Length
+        ' The name is recorded before loading, so if the load throws, later calls with the
+        ' same name return this index without retrying.
+        ReDim Preserve strTexturePaths(i)
+        strTexturePaths(i) = strPath
+        ReDim Preserve strTextureFiles(i)
+        strTextureFiles(i) = strFileName
 
-            ' The name is recorded before loading, so if the load throws, later calls with the
-            ' same name return this index without retrying.
-            ReDim Preserve strTexturePaths(i)
-            strTexturePaths(i) = strPath
-            ReDim Preserve strTextureFiles(i)
-            strTextureFiles(i) = strFileName
+        IO.Directory.SetCurrentDirectory(Application.StartupPath & strPath)
 
-            IO.Directory.SetCurrentDirectory(Application.StartupPath & strPath)
-
-            ReDim Preserve TextureMaps(i)
-            TextureMaps(i) = TextureLoader.FromFile(Dev, strFileName, 0, 0, 12, 0, Format, Pool.Managed, Filter.Linear, Filter.Linear, 0)
-        End If
+        ReDim Preserve TextureMaps(i)
+        TextureMaps(i) = TextureLoader.FromFile(Dev, strFileName, 0, 0, 12, 0, Format, Pool.Managed, Filter.Linear, Filter.Linear, 0)
         Return i
     End Function
 

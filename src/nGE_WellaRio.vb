@@ -72,7 +72,6 @@ Partial Public Class nGE_WellaRio
         TextureIndex += 1
     End Sub
     Public Sub New(ByVal Dev As Device)
-        vbWellaRio = Nothing
         vbWellaRio = New VertexBuffer(GetType(CustomVertex.PositionTextured), 6, Dev, 0, CustomVertex.PositionTextured.Format, Pool.Managed)
         MakeEffect(70.0!, vbWellaRio, 1)
         vbWellaRio.Unlock()

@@ -442,8 +442,6 @@ Partial Public Class nGE_MV
             D3D.BeginScene()
             bBeganSceneCalled = True
 
-            Dim vLightsRemoveMe(MaxNumberLights - 1) As Vector3
-
             ' Set render state
 
             fxModel.Technique = EffectHandle.FromString("ModelShader")
@@ -664,12 +662,8 @@ Partial Public Class nGE_MV
     Private Sub SetSpeed(ByVal intSpeed As Integer)
 
         intImpulse = intSpeed
-        Dim sld As Microsoft.Samples.DirectX.UtilityToolkit.Slider
-        sld = sampleUi.GetSlider(ImpulseScaleControl)
-        sld.Value = intImpulse
-        Dim pStatic As Microsoft.Samples.DirectX.UtilityToolkit.StaticText
-        pStatic = sampleUi.GetStaticText(ImpulseScaleStatic)
-        pStatic.SetText(String.Format("Impulse Speed: {0}%", intImpulse))
+        sampleUi.GetSlider(ImpulseScaleControl).Value = intImpulse
+        sampleUi.GetStaticText(ImpulseScaleStatic).SetText(String.Format("Impulse Speed: {0}%", intImpulse))
         mModel.Speed = intImpulse
 
     End Sub
@@ -805,19 +799,15 @@ Partial Public Class nGE_MV
         strDebug = "Function OnBumpScaleChanged"
         Dim sld As Microsoft.Samples.DirectX.UtilityToolkit.Slider = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.Slider)
         ' The slider value is scaled by 0.1, so 15 gives a bump scale of 1.5.
-        sngBumpScale = Convert.ToSingle(sld.Value * 0.1F)
-        Dim pStatic As Microsoft.Samples.DirectX.UtilityToolkit.StaticText
-        pStatic = sampleUi.GetStaticText(BumpScaleStatic)
-        pStatic.SetText(String.Format("Bump scale: {0}", sngBumpScale.ToString("f2", CultureInfo.CurrentUICulture)))
+        sngBumpScale = sld.Value * 0.1F
+        sampleUi.GetStaticText(BumpScaleStatic).SetText(String.Format("Bump scale: {0}", sngBumpScale.ToString("f2", CultureInfo.CurrentUICulture)))
     End Sub
 
     Private Sub OnPowerAmountChanged(ByVal sender As Object, ByVal e As EventArgs)
         strDebug = "Function OnPowerAmountChanged"
         Dim sld As Microsoft.Samples.DirectX.UtilityToolkit.Slider = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.Slider)
-        intPowerAmount = CType(Convert.ToSingle(sld.Value), Integer)
-        Dim pStatic As Microsoft.Samples.DirectX.UtilityToolkit.StaticText
-        pStatic = sampleUi.GetStaticText(PowerScaleStatic)
-        pStatic.SetText(String.Format("Power Level: {0}%", intPowerAmount))
+        intPowerAmount = sld.Value
+        sampleUi.GetStaticText(PowerScaleStatic).SetText(String.Format("Power Level: {0}%", intPowerAmount))
     End Sub
 
 
@@ -825,10 +815,8 @@ Partial Public Class nGE_MV
     Private Sub OnImpulseChanged(ByVal sender As Object, ByVal e As EventArgs)
         strDebug = "Function OnImpulseChanged"
         Dim sld As Microsoft.Samples.DirectX.UtilityToolkit.Slider = CType(sender, Microsoft.Samples.DirectX.UtilityToolkit.Slider)
-        intImpulse = CType(Convert.ToSingle(sld.Value), Integer)
-        Dim pStatic As Microsoft.Samples.DirectX.UtilityToolkit.StaticText
-        pStatic = sampleUi.GetStaticText(ImpulseScaleStatic)
-        pStatic.SetText(String.Format("Impulse Speed: {0}%", intImpulse))
+        intImpulse = sld.Value
+        sampleUi.GetStaticText(ImpulseScaleStatic).SetText(String.Format("Impulse Speed: {0}%", intImpulse))
         mModel.Speed = intImpulse
     End Sub
 
@@ -1079,7 +1067,7 @@ Partial Public Class nGE_MV
 
 
             appFramework.SetWndProcCallback(New WndProcCallback(AddressOf modelView.OnMsgProc))
-            appFramework.SetCallbackInterface(CType(modelView, IFrameworkCallback))
+            appFramework.SetCallbackInterface(modelView)
 
             Try
                 appFramework.SetCursorSettings(True, True)
@@ -1094,7 +1082,7 @@ Partial Public Class nGE_MV
                 AddHandler appFramework.Window.KeyUp, AddressOf modelView.OnKeyUp
 
                 ' The window is created at 1024x768 on adapter 0.
-                appFramework.CreateDevice(0, True, 1024, 768, CType(modelView, IDeviceCreation))
+                appFramework.CreateDevice(0, True, 1024, 768, modelView)
 
                 appFramework.MainLoop()
             Catch e As Exception

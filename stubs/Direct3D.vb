@@ -427,10 +427,6 @@ Namespace Microsoft.DirectX.Direct3D
         Public TextureFilename As String
     End Structure
 
-    Public Class WeldEpsilons
-        Public Position As Single
-    End Class
-
     Public Class ProgressiveMesh
         Implements IDisposable
         Public ReadOnly MaxVertices As Integer
