@@ -272,7 +272,7 @@ Partial Public Class nGE_MV
             Microsoft.Samples.DirectX.UtilityToolkit.DirectionWidget.OnCreateDevice(e.Device)
 
             ' The light arrows are sized just outside the model, at radius + 1.
-            For i = 0 To 2
+            For i = 0 To MaxNumberLights - 1
                 lightControl(i).Radius = mModel.Radius + 1.0F
             Next i
 
@@ -309,7 +309,7 @@ Partial Public Class nGE_MV
         Dim i As Integer
 
         
-        For i = 0 To 2
+        For i = 0 To MaxNumberLights - 1
             lightControl(i).OnResetDevice(descSurface)
         Next i
 
