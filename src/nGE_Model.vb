@@ -568,9 +568,9 @@ Public Class nGE_Model
         LoadModel = mModel
     End Function
 
-    'Call after loading model to load textures, returns number of textures required
+    'Call after loading model to load the next texture, returns the number already loaded (0 once all are)
     Public Function LoadTextures(ByVal Dev As Device) As Integer
-        Dim temp As Integer 'number of additional textures to be loaded
+        Dim intLoaded As Integer 'number of textures already loaded
         If blnSpecNum Is Nothing Or ExtMaterials Is Nothing Then Exit Function
 
         If blnSpecNum(blnSpecNum.Length - 1) Then Exit Function 'If this texture has been loaded then they have all been loaded
@@ -621,7 +621,7 @@ Public Class nGE_Model
                         blnDiffuseNum(i) = True
                         Exit For
                     Else
-                        temp += 1
+                        intLoaded += 1
                     End If
 
                     'Normal -----------------------------------------------
@@ -650,7 +650,7 @@ Public Class nGE_Model
                         blnBumpNum(i) = True
                         Exit For
                     Else
-                        temp += 1
+                        intLoaded += 1
                     End If
 
                     'Spec
@@ -676,7 +676,7 @@ Public Class nGE_Model
                         blnSpecNum(i) = True
                         Exit For
                     Else
-                        temp += 1
+                        intLoaded += 1
                     End If
 
                 End If
@@ -689,7 +689,7 @@ Public Class nGE_Model
         ' Planets turn much more slowly. This is set only when the material loop above has
         ' run.
         If strModelDir = "Planets" Then sngMaxRot = 0.01
-        Return temp
+        Return intLoaded
     End Function
 
     'Reset Textures
