@@ -1,7 +1,7 @@
 Imports Microsoft.DirectX.Direct3D
 Imports nGE_mview
 
-''' <summary>The viewer's jobs, each as a user does it in the started viewer.</summary>
+''' <summary>What the viewer does, each used as a user uses it in the started viewer.</summary>
 Public Class ViewerTests
 
     Private Shared Function Orange(ByVal v As Viewer, ByVal area As Rectangle) As Integer
