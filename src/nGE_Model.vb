@@ -2,7 +2,7 @@ Imports Microsoft.DirectX
 Imports Microsoft.DirectX.Direct3D
 Imports System.Drawing
 Imports Microsoft.Samples.DirectX
-Imports nGE_Framework.nGE_DX
+Imports Microsoft.Samples.DirectX.UtilityToolkit
 
 Public Class nGE_Model
 
